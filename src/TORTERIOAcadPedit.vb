@@ -114,7 +114,7 @@ Public Class TORTERIOAcadPedit
                     End If
                 End If
             Catch ex As Exception
-                TORTERIOMessaging.MessageAdd("Fehler bei Polylinienbearbeitung", "TORTERIO.TORTERIOAcadPedit.VertexAdd", ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                TORTERIOMessaging.MessageAdd("Fehler bei Polylinienbearbeitung", "TORTERIO.TORTERIOAcadPedit.VertexAdd", ex, TORTERIOMessaging.MsgTypes.MsgAlle, False, Nothing)
             End Try
         End Using
         Return retValue
