@@ -89,8 +89,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Function ClosestFraction(ByVal P As Point3d) As Double
       Dim t As Double = FractionOf(P)
-      If t < 0 OrElse (Bulge = 0 AndAlso t <= 1) Then Return Math.Min(Math.Max(t, 0), 1)
-      If t <= 1 Then Return t
+      If Bulge = 0 OrElse t <= 1 Then Return Math.Min(Math.Max(t, 0), 1)
       Return If(P.DistanceTo(P1) < P.DistanceTo(P2), 0, 1)
     End Function
 
