@@ -70,9 +70,11 @@ Partial Public Class SelreRex
       'jetzt sind nur noch Reststücke übrig
       'die unabhängig von der Kante gelöscht werden
       'z.B. Insel, etc
+      If Not NewPoly Is Nothing Then
       For Each ObjID As ObjectId In pObjectIDsToFollow
         TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, ObjID, OpenMode.ForWrite).Erase()
       Next
+      End If
 
       If Not NewPoly Is Nothing Then
         Try
@@ -90,7 +92,7 @@ Partial Public Class SelreRex
           End If
         End Try
       Else
-        ' With no polyline built, the erasure of the originals is still committed.
+        ' With no polyline built, nothing was erased and the originals stay.
         If pObjectIDsToFollow.Count > 0 Then TrAct.Commit()
       End If
       '
@@ -450,6 +452,7 @@ Partial Public Class SelreRex
                               Dim EqualVertex As Point3d = pPolyDetails(pPolyDetails.Count - 1).Vertex
                               For PolyLoop As Integer = 0 To pPolyDetails.Count - 2
                                 If pPolyDetails(PolyLoop).Vertex = EqualVertex Then
+                                  nextCurve.Dispose()
                                   Exit Do
                                 End If
                               Next
@@ -645,6 +648,10 @@ Partial Public Class SelreRex
 
               Next
               If returnValue Is Nothing AndAlso Not (tmp1Curve Is Nothing) Then returnValue = tmp1Curve
+              ' Pieces left after Exit For, and a closed piece not returned, are disposed too.
+              For Each TmpObj As DBObject In colSplitCurves
+                If TmpObj IsNot returnValue AndAlso Not TmpObj.IsDisposed Then TmpObj.Dispose()
+              Next
             End If
           Catch ex As Exception
             Call TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler bei Segmentbildung (1)",

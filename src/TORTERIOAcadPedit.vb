@@ -57,7 +57,7 @@ Public Class TORTERIOAcadPedit
     End Class
 
     ''' <summary>
-    ''' Returns True only when a point was picked and nothing threw; the outputs are set only then.
+    ''' Returns True only when a point was picked, the drag ended in a point and nothing threw; the outputs are set only then.
     ''' </summary>
     Public Shared Function VertexAdd(ByRef TrAct As Transaction, ByRef AcadDoc As Document, ByRef Curve As Curve, ByRef PolyNew As Polyline,
                               ByRef PntPicked As Point3d, ByRef PntNew As Point3d) As Boolean
@@ -97,7 +97,8 @@ Public Class TORTERIOAcadPedit
                     End If
 
                     Dim NewJig As New myJig(PolyApp)
-                    Editor.Drag(NewJig)
+                    ' A drag that ends in anything but a point (Escape, for example) changes nothing.
+                    If Editor.Drag(NewJig).Status <> PromptStatus.OK Then Return retValue
 
                     Dim PolyNeu As New Polyline
                     PolyNeu.CopyFrom(PolyBase)

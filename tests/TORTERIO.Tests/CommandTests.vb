@@ -60,12 +60,12 @@ Public Class CommandTests
   End Sub
 
   <Fact>
-  Public Sub EmptySelectionIsReportedAndEnterAfterTheStartOnlyErases()
+  Public Sub EmptySelectionIsReportedAndEnterAfterTheStartKeepsTheDrawing()
     Dim Drawing As String = "LINE 1,1 11,1" & vbLf & "LINE 6,-3 6,5"
     Dim Output As String = Run(Drawing, Lines("FOLLOWLINE", ""))
     Assert.Contains("keine (zugelassenen) Geometrieelemente für Verfolgung gewählt (Linie, Polylinie, Bogen, ..)", Output)
     Assert.Equal({"LINE 1,1 11,1", "LINE 6,-3 6,5"}, DrawingAfter(Output))
-    Assert.Empty(DrawingAfter(Run(Drawing, Lines("FOLLOWLINE", "3,1 6,4", "2,1", ""))))
+    Assert.Equal({"LINE 1,1 11,1", "LINE 6,-3 6,5"}, DrawingAfter(Run(Drawing, Lines("FOLLOWLINE", "3,1 6,4", "2,1", ""))))
   End Sub
 
   <Fact>
@@ -83,8 +83,8 @@ Public Class CommandTests
   End Sub
 
   <Fact>
-  Public Sub VertexAddReportsAnotherEntityAndEnterChangesNothing()
-    Dim Output As String = Run("LINE 20,1 30,1" & vbLf & "PLINE 1,1 11,1", Lines("VERTEXADD", "25,1", "VERTEXADD", "6,1", ""))
+  Public Sub VertexAddReportsAnotherEntityAndEnterOrACancelledDragChangesNothing()
+    Dim Output As String = Run("LINE 20,1 30,1" & vbLf & "PLINE 1,1 11,1", Lines("VERTEXADD", "25,1", "VERTEXADD", "6,1", "", "VERTEXADD", "6,1", "6,1", "MOVE 6,3"))
     Assert.Contains("Fehler bei Polylinienbearbeitung", Output)
     Assert.Equal({"LINE 20,1 30,1", "PLINE 1,1 11,1"}, DrawingAfter(Output))
   End Sub
