@@ -74,9 +74,7 @@ Partial Public Class SelreRex
       For Each ObjID As ObjectId In pObjectIDsToFollow
         TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, ObjID, OpenMode.ForWrite).Erase()
       Next
-      End If
 
-      If Not NewPoly Is Nothing Then
         Try
           'neue Polylinie anhängen und committen
           BltRecSpace.AppendEntity(NewPoly)

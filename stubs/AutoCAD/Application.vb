@@ -10,28 +10,21 @@ Namespace Autodesk.AutoCAD.ApplicationServices
   Public Class Document
     Public ReadOnly Property Database As New Database
     Public ReadOnly Property Editor As Editor
-    Friend LockCount As Integer
 
     Friend Sub New(ByVal Input As TextReader, ByVal Output As TextWriter)
       Editor = New Editor(Me, Input, Output)
     End Sub
 
     Public Function LockDocument() As DocumentLock
-      LockCount += 1
-      Return New DocumentLock(Me)
+      Return New DocumentLock
     End Function
   End Class
 
+  ''' <summary>Nothing else runs beside the plug-in, so there is nothing to lock out.</summary>
   Public Class DocumentLock
     Implements IDisposable
-    Private ReadOnly pDocument As Document
-
-    Friend Sub New(ByVal Document As Document)
-      pDocument = Document
-    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-      pDocument.LockCount -= 1
     End Sub
   End Class
 
