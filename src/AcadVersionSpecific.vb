@@ -24,7 +24,7 @@ Public Class AcadVersionSpecific
   ''' <summary>
   ''' The position of the dragged vertex.
   ''' </summary>
-  Public Shared Function SubSampler2(ByVal prompts As JigPrompts) As PromptPointResult
+  Public Shared Function VertexSubSampler(ByVal prompts As JigPrompts) As PromptPointResult
     Return prompts.AcquirePoint(New JigPromptPointOptions(vbLf & "Neue Position des Stützpunkts: "))
   End Function
 

@@ -484,7 +484,7 @@ Partial Public Class SelreRex
       If e.Context.RawPoint <> New Point3d Then pLastPoint = e.Context.RawPoint
     End Sub
 
-    Private Function testA(ByRef PntColl As Point3dCollection) As Boolean
+    Private Function isJustTraced(ByRef PntColl As Point3dCollection) As Boolean
       Dim returnValue As Boolean = False
 
       If Not pPolyDetails Is Nothing AndAlso pPolyDetails.Count > 1 Then
@@ -519,10 +519,10 @@ Partial Public Class SelreRex
         If Not StretchPoint Is Nothing AndAlso StretchPoint.Count > 1 Then
           ' A segment whose end edge matches the last or second-to-last polyline edge has just
           ' been traced. Skipping it stops hovering from adding it again.
-          If Not testA(StretchPoint) Then
+          If Not isJustTraced(StretchPoint) Then
             If pPolyDetails(pPolyDetails.Count - 1).Vertex.DistanceTo(StretchPoint.Item(0)) < pTolerance OrElse
             pPolyDetails(pPolyDetails.Count - 1).Vertex.DistanceTo(StretchPoint.Item(StretchPoint.Count - 1)) < pTolerance Then
-              addSegment2(SegCurve)
+              addSegmentPieces(SegCurve)
               returnValue = True
 
             ElseIf pPolyDetails.Count > 1 Then
@@ -531,7 +531,7 @@ Partial Public Class SelreRex
               If pPolyDetails(pPolyDetails.Count - 2).Vertex.DistanceTo(StretchPoint.Item(0)) < pTolerance OrElse
               pPolyDetails(pPolyDetails.Count - 2).Vertex.DistanceTo(StretchPoint.Item(StretchPoint.Count - 1)) < pTolerance Then
                 VertexAddUndo()
-                addSegment2(SegCurve)
+                addSegmentPieces(SegCurve)
                 returnValue = True
               End If
             End If
@@ -544,7 +544,7 @@ Partial Public Class SelreRex
       Return returnValue
     End Function
 
-    Private Sub addSegment2(ByRef SegCurve As Curve)
+    Private Sub addSegmentPieces(ByRef SegCurve As Curve)
       Dim colCurves As New DBObjectCollection
 
       Try
@@ -629,13 +629,13 @@ Partial Public Class SelreRex
             End Try
 
             If Not (colSplitCurves Is Nothing) AndAlso colSplitCurves.Count > 0 Then
-              Dim tmp1Curve As Curve = Nothing
+              Dim closedCurve As Curve = Nothing
               For Each TmpObj As DBObject In colSplitCurves
                 Dim TmpCurve As Curve = TmpObj
                 If ClosestPnt.DistanceTo(TmpCurve.GetClosestPointTo(Pnt, False)) < pTolerance Then
                   ' A closed piece is returned only when no open piece contains the pick point.
                   If TmpCurve.Closed Then
-                    tmp1Curve = TmpCurve
+                    closedCurve = TmpCurve
                   Else
                     returnValue = TmpCurve
                     Exit For
@@ -645,7 +645,7 @@ Partial Public Class SelreRex
                 End If
 
               Next
-              If returnValue Is Nothing AndAlso Not (tmp1Curve Is Nothing) Then returnValue = tmp1Curve
+              If returnValue Is Nothing AndAlso Not (closedCurve Is Nothing) Then returnValue = closedCurve
               ' Pieces left after Exit For, and a closed piece not returned, are disposed too.
               For Each TmpObj As DBObject In colSplitCurves
                 If TmpObj IsNot returnValue AndAlso Not TmpObj.IsDisposed Then TmpObj.Dispose()

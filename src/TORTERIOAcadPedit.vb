@@ -23,7 +23,7 @@ Public Class TORTERIOAcadPedit
         Protected Overrides Function Sampler(ByVal prompts As JigPrompts) As SamplerStatus
             Dim SampStatus As SamplerStatus = SamplerStatus.NoChange
 
-            Dim PPoint As PromptPointResult = AcadVersionSpecific.SubSampler2(prompts)
+            Dim PPoint As PromptPointResult = AcadVersionSpecific.VertexSubSampler(prompts)
             If PPoint.Status = PromptStatus.OK Then
                 ' An unchanged point returns NoChange so the preview is not redrawn.
                 If pVertPnt = PPoint.Value Then
