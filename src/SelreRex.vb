@@ -34,7 +34,7 @@ Partial Public Class SelreRex
       OSMODE = Val(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("OSMODE"))
       ' Snapping is limited to endpoints while tracing, and the old value is restored in Finally.
       Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("OSMODE", 1)
-      'AutoCAD-Sperre pObjectsForZugemittel einrichten
+      'AutoCAD-Sperre einrichten
       AcadLock = AcadDoc.LockDocument
 
       'Transaktion einrichten
@@ -58,12 +58,10 @@ Partial Public Class SelreRex
       BltRecSpace = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getActiveSpace(TrAct, AcadDoc.Database, OpenMode.ForWrite)
       Dim jigVertizes As Point3dCollection = New Point3dCollection
       Dim jigBulges As DoubleCollection = New DoubleCollection
-      Dim jigPLine As Boolean = False
 
       'Polygonzug erstellen und hinzufügen
       Dim jig As New cPLineJig
-      Dim NewPoly As Polyline2d = Nothing
-      NewPoly = jig.DoIt(AcadDoc, jigVertizes, jigBulges)
+      Dim NewPoly As Polyline2d = jig.DoIt(AcadDoc, jigVertizes, jigBulges)
 
       '
       'unterlegte Objekte löschen
@@ -276,8 +274,7 @@ Partial Public Class SelreRex
     ''' </summary>
     Private Sub VertexAddUndo()
       If Not pPolyDetails Is Nothing AndAlso pPolyDetails.Count > 1 Then
-        Dim Index As Integer = pPolyDetails.Count - 1
-        For i As Integer = Index To 1 Step -1
+        For i As Integer = pPolyDetails.Count - 1 To 1 Step -1
           If pPolyDetails(i).IsUndoPoint Then
             pPolyDetails.RemoveAt(i)
             Exit For
@@ -312,9 +309,7 @@ Partial Public Class SelreRex
             ' ending at it, and the first vertex's bulge is ignored. Example: bulges b0, b1, b2
             ' give {b1, b2, 0}. The closing 0 makes the counts match.
             Bulges.Add(0)
-            Dim NewPoly = New Polyline2d(Poly2dType.SimplePoly, PntColl, 0, False, pPolyWidth, pPolyWidth, Bulges)
-
-            If Not (NewPoly Is Nothing) Then pPoly = NewPoly
+            pPoly = New Polyline2d(Poly2dType.SimplePoly, PntColl, 0, False, pPolyWidth, pPolyWidth, Bulges)
             returnValue = True
 
           Else
@@ -343,7 +338,6 @@ Partial Public Class SelreRex
     Protected Overrides Function Sampler(ByVal prompts As JigPrompts) As SamplerStatus
       Dim returnValue As SamplerStatus = SamplerStatus.Cancel
 
-      Dim KeywordString As String = ""
       Dim pr As PromptPointResult =
       AcadVersionSpecific.SubSampler(prompts, pPolyDetails, pFollowToCrossing)
       Dim InPnt As Point3d = pr.Value
@@ -370,7 +364,7 @@ Partial Public Class SelreRex
         ' An unchanged cursor position returns NoChange, which avoids a redraw.
         If InPnt = pNewPoint Then
           returnValue = SamplerStatus.NoChange
-        ElseIf pr.Status = PromptStatus.OK Then
+        Else
           pNewPoint = InPnt
           returnValue = SamplerStatus.OK
         End If
@@ -481,7 +475,7 @@ Partial Public Class SelreRex
       Finally
         If Not (TrAct Is Nothing) Then TrAct = Nothing
       End Try
-      If e.Context.RawPoint <> New Point3d Then pLastPoint = e.Context.RawPoint
+      If e.Context.RawPoint <> pEmptyPoint Then pLastPoint = e.Context.RawPoint
     End Sub
 
     Private Function isJustTraced(ByRef PntColl As Point3dCollection) As Boolean
@@ -550,7 +544,7 @@ Partial Public Class SelreRex
       Try
         ' Any type name containing POLYL is exploded into its lines and arcs. For any other curve,
         ' colCurves holds SegCurve itself, so SegCurve is disposed below.
-        If ((SegCurve).GetType.ToString.ToUpper) Like ("*POLYL*") Then
+        If SegCurve.GetType.ToString.ToUpper Like "*POLYL*" Then
           SegCurve.Explode(colCurves)
         Else
           colCurves.Add(SegCurve)
@@ -567,10 +561,10 @@ Partial Public Class SelreRex
               Dim TmpCurve As Curve = Nothing
               Try
                 TmpCurve = colCurves.Item(i)
-                If (TmpCurve.StartPoint).DistanceTo(PrevPoint) < pTolerance Then
+                If TmpCurve.StartPoint.DistanceTo(PrevPoint) < pTolerance Then
                   PrevPoint = TmpCurve.EndPoint
                   foundNext = True
-                ElseIf (TmpCurve.EndPoint).DistanceTo(PrevPoint) < pTolerance Then
+                ElseIf TmpCurve.EndPoint.DistanceTo(PrevPoint) < pTolerance Then
                   PrevPoint = TmpCurve.StartPoint
                   foundNext = True
                 End If
@@ -612,7 +606,7 @@ Partial Public Class SelreRex
       Dim returnValue As Curve = Nothing
 
       Try
-        Dim ObjCurve As Curve = CType(TORTERIOAcadConn.TORTERIOAcTools.getEntityByObjectID(TrAct, ObjID, OpenMode.ForRead), Curve)
+        Dim ObjCurve As Curve = TORTERIOAcadConn.TORTERIOAcTools.getEntityByObjectID(TrAct, ObjID, OpenMode.ForRead)
         Dim ClosestPnt As Point3d = ObjCurve.GetClosestPointTo(Pnt, False)
         Dim colIntPoint As Point3dCollection = getIntPnts(TrAct, ObjCurve)
         If Not (colIntPoint Is Nothing) AndAlso colIntPoint.Count > 0 Then
@@ -630,8 +624,7 @@ Partial Public Class SelreRex
 
             If Not (colSplitCurves Is Nothing) AndAlso colSplitCurves.Count > 0 Then
               Dim closedCurve As Curve = Nothing
-              For Each TmpObj As DBObject In colSplitCurves
-                Dim TmpCurve As Curve = TmpObj
+              For Each TmpCurve As Curve In colSplitCurves
                 If ClosestPnt.DistanceTo(TmpCurve.GetClosestPointTo(Pnt, False)) < pTolerance Then
                   ' A closed piece is returned only when no open piece contains the pick point.
                   If TmpCurve.Closed Then
@@ -676,7 +669,7 @@ Partial Public Class SelreRex
 
           If Not (TmpObjCurve.Handle.Value = Curve.Handle.Value) Then
           Dim TmpIntPoints As Point3dCollection =
-          (TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getIntersectPoints(TmpObjCurve, Curve, Autodesk.AutoCAD.DatabaseServices.Intersect.ExtendArgument))
+          TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getIntersectPoints(TmpObjCurve, Curve, Autodesk.AutoCAD.DatabaseServices.Intersect.ExtendArgument)
 
             If Not (TmpIntPoints Is Nothing) AndAlso TmpIntPoints.Count > 0 Then
               For Each p As Point3d In TmpIntPoints
